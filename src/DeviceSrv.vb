@@ -390,7 +390,7 @@ L0:
         DealError(Err.Description & " @ devOutlook.CacheStop")
         Resume Next
 L1:
-        Me.ReleaseObject(objCache)
+        Me.ReleaseObject(oCacheContacts)
         CacheState = "TERMINATE"
 
         Return Me.CacheRecord
@@ -817,7 +817,7 @@ L1:
             rdContact = GetContact(CType(oContact, RDOContactItem))
             ReleaseObject(oContact)
 
-            If rdContact.Valid Then
+            If rdContact IsNot Nothing AndAlso rdContact.Valid Then
                 rdResult.Append(rdContact)
                 Return New dbResult("SUCCESS", rdResult)
             Else
@@ -2200,7 +2200,7 @@ L1:
     End Function
 
     Public Function GetPicture(sPicture As String) As String
-        Return GetPicture(sPicture, "")
+        Return GetPicture("Photo", sPicture)
     End Function
 
     Public Function GetThreads(Filter As String, iMaxRows As Integer) As String

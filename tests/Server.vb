@@ -40,7 +40,11 @@ Public Class Server
                                                        m_Output.AppendLine(e.Data)
                                                    End SyncLock
                                                End Sub
-        AddHandler Process.ErrorDataReceived, Sub(s, e) Return
+        AddHandler Process.ErrorDataReceived, Sub(s, e)
+                                                  SyncLock m_Output
+                                                      m_Output.AppendLine("ERR " & e.Data)
+                                                  End SyncLock
+                                              End Sub
         Process.BeginOutputReadLine()
         Process.BeginErrorReadLine()
         Dim oWatch As Stopwatch = Stopwatch.StartNew
@@ -48,7 +52,7 @@ Public Class Server
             Try
                 If Config.IsReady Then Exit Do
             Catch ex As Exception
-                If oWatch.Elapsed.TotalSeconds > 30 Then Throw
+                If oWatch.Elapsed.TotalSeconds > 30 Then Throw New Exception("exited=" & Process.HasExited & " " & ex.ToString & Output)
                 Threading.Thread.Sleep(200)
             End Try
         Loop
@@ -83,3 +87,55 @@ Public Class Server
     End Sub
 
 End Class
+
+''' <summary>
+''' Mailbox files and configurations of the tests' own.
+''' </summary>
+Public Module TestData
+
+    ''' <summary>
+    ''' A mailbox of one profile, Test, with one store whose IPM_SUBTREE holds these folders.
+    ''' </summary>
+    Public Function Mailbox(ByVal sFolders As String, Optional ByVal sGal As String = "") As String
+        Return "<Mailbox><Profile Name=""Test""><Store Name=""Store"" Default=""1""><Folder Name=""""><Folder Name=""IPM_SUBTREE"">" &
+            sFolders & "</Folder></Folder></Store><GAL>" & sGal & "</GAL></Profile></Mailbox>"
+    End Function
+
+    Public Function Folder(ByVal sName As String, ByVal sClass As String, ByVal sItems As String, Optional ByVal bDefault As Boolean = True) As String
+        Return "<Folder Name=""" & sName & """ Class=""" & sClass & """ Default=""" & If(bDefault, 1, 0) & """>" & sItems & "</Folder>"
+    End Function
+
+    Public Function Iso(ByVal dDate As Date) As String
+        Return dDate.ToString("s")
+    End Function
+
+    ''' <summary>
+    ''' A configuration from "Name=Value" pairs; the profile is Outlook unless one is given.
+    ''' </summary>
+    Public Function Cfg(ParamArray aPairs As String()) As String
+        Dim sXml As String = If(aPairs.Any(Function(s) s.StartsWith("Profile=")), "", "<Profile>Outlook</Profile>")
+        For Each sPair As String In aPairs
+            Dim aPair As String() = sPair.Split("="c)
+            sXml &= "<" & aPair(0) & ">" & aPair(1) & "</" & aPair(0) & ">"
+        Next
+        Return "<Configuration>" & sXml & "</Configuration>"
+    End Function
+
+    ''' <summary>
+    ''' A DeviceSrv of the server, initialized with these settings and loaded.
+    ''' </summary>
+    Public Function Loaded(ByVal srv As Server, ParamArray aPairs As String()) As DeviceSrv
+        Dim oDevice As DeviceSrv = srv.Device
+        Assert.Equal("SUCCESS", oDevice.Initialize(Cfg(aPairs)).Status)
+        Assert.Equal("SUCCESS", oDevice.Load.Status)
+        Return oDevice
+    End Function
+
+    ''' <summary>
+    ''' The values of one field in each entity of a result's packet.
+    ''' </summary>
+    Public Function Values(ByVal sXml As String, ByVal sField As String) As String()
+        Return UCDatabase.StringToPacket(sXml).Item("Packet\Entities").SubPackets.Select(Function(o) o.Value(sField)).ToArray
+    End Function
+
+End Module
