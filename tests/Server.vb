@@ -132,10 +132,11 @@ Public Module TestData
     End Function
 
     ''' <summary>
-    ''' The values of one field in each entity of a result's packet.
+    ''' The values of one field in each entity of a packet or of a result's packet.
     ''' </summary>
     Public Function Values(ByVal sXml As String, ByVal sField As String) As String()
-        Return UCDatabase.StringToPacket(sXml).Item("Packet\Entities").SubPackets.Select(Function(o) o.Value(sField)).ToArray
+        Dim oPacket As dbPacket = UCDatabase.StringToPacket(sXml)
+        Return If(oPacket("Entities"), oPacket("Packet\Entities")).SubPackets.Select(Function(o) o.Value(sField)).ToArray
     End Function
 
 End Module
