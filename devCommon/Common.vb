@@ -1,5 +1,3 @@
-Imports System.Globalization
-
 ''' <summary>
 ''' Helpers shared by the program's parts.
 ''' </summary>

@@ -1,5 +1,3 @@
-Imports Microsoft.Win32
-
 ''' <summary>
 ''' Jobs 7 to 12, 17 and 21 to 23: DeviceSrv's configuration, loading, contact cache, search,
 ''' contact data and pictures, over IPC.

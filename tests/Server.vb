@@ -1,7 +1,3 @@
-Imports System.Runtime.Remoting.Activation
-Imports System.Runtime.Remoting.Channels
-Imports System.Runtime.Remoting.Channels.Ipc
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
