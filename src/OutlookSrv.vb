@@ -78,14 +78,15 @@ EH:
         On Error GoTo EH
 
         ' Polls every 2.5 seconds. GetProcessById throws once the parent is gone, which leaves
-        ' myParent Nothing. It is reset each pass.
+        ' myParent Nothing. It is reset each pass. Mono can still hand back the process of an
+        ' earlier pass, which then reports HasExited.
         While gParentId > 0
             Thread.Sleep(2500)
             On Error Resume Next
             Dim myParent As Process = Nothing
             myParent = Process.GetProcessById(gParentId)
             On Error GoTo EH
-            If myParent Is Nothing Then Exit While
+            If myParent Is Nothing OrElse myParent.HasExited Then Exit While
         End While
 
         Quit()

@@ -9,10 +9,7 @@ Public Class ActionTests
     End Function
 
     Private Shared Sub AssertShown(ByVal srv As Server, ByVal sLine As String)
-        Dim oWatch As Stopwatch = Stopwatch.StartNew
-        While Not srv.Output.Contains(sLine) AndAlso oWatch.ElapsedMilliseconds < 5000
-            Threading.Thread.Sleep(100)
-        End While
+        Eventually(Function() srv.Output.Contains(sLine))
         Assert.Contains(sLine, srv.Output)
     End Sub
 

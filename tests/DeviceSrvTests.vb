@@ -67,11 +67,7 @@ Public Class DeviceSrvTests
             Dim oResult As dbResult = oDevice.Load
             Assert.Equal("PENDING", oResult.Status)
             Assert.Equal("LoadOutlook", oResult.Packet.Value("PendingId"))
-            Dim oWatch As Stopwatch = Stopwatch.StartNew
-            While oDevice.GetProperty("STATE") <> "LOADED" AndAlso oWatch.ElapsedMilliseconds < 10000
-                Threading.Thread.Sleep(100)
-            End While
-            Assert.Equal("LOADED", oDevice.GetProperty("STATE"))
+            Assert.True(Eventually(Function() oDevice.GetProperty("STATE") = "LOADED"))
         End Using
     End Sub
 

@@ -71,7 +71,7 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub ServerEndsSoonAfterItsParentProcess()
-        Using oParent As Process = Process.Start("sleep", "2")
+        Using oParent As Process = Process.Start("sleep", "4")
             Using srv As New Server("-process=" & oParent.Id)
                 Assert.False(srv.Ended(0))
                 Assert.True(srv.Ended(10))
@@ -85,12 +85,9 @@ Public Class ProgramTests
             Dim sWindow As String = LogWindow()
             Dim iStarted As Integer = DarkPixels(sWindow)
             srv.Device()
-            Threading.Thread.Sleep(500)
-            Dim iLogged As Integer = DarkPixels(sWindow)
-            Assert.True(iLogged > iStarted, iLogged & " > " & iStarted)
+            Assert.True(Eventually(Function() DarkPixels(sWindow) > iStarted), "logged")
             Run("xdotool", "mousemove --window " & sWindow & " 20 8 click --repeat 2 --delay 100 1")
-            Threading.Thread.Sleep(500)
-            Assert.True(DarkPixels(sWindow) < iStarted, "cleared")
+            Assert.True(Eventually(Function() DarkPixels(sWindow) < iStarted), "cleared")
 
             ' Closing as a window manager does: a WM_DELETE_WINDOW message.
             Dim pDisplay As IntPtr = XOpenDisplay(IntPtr.Zero)

@@ -118,6 +118,17 @@ Public Module TestData
     End Function
 
     ''' <summary>
+    ''' Whether the test holds within five seconds.
+    ''' </summary>
+    Public Function Eventually(ByVal oTest As Func(Of Boolean)) As Boolean
+        Dim oWatch As Stopwatch = Stopwatch.StartNew
+        While Not oTest() AndAlso oWatch.ElapsedMilliseconds < 5000
+            Threading.Thread.Sleep(100)
+        End While
+        Return oTest()
+    End Function
+
+    ''' <summary>
     ''' A DeviceSrv of the server, initialized with these settings and loaded.
     ''' </summary>
     Public Function Loaded(ByVal srv As Server, ParamArray aPairs As String()) As DeviceSrv
