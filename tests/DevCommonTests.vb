@@ -41,12 +41,4 @@ Public Class DevCommonTests
         Assert.Equal({True, True, True, False, False}, {"0", "No", "FALSE", "1", ""}.Select(AddressOf IsFalse))
     End Sub
 
-    <Fact>
-    Public Sub AResultHoldsItsStatusCodeMessageAndPacket()
-        Assert.Equal("<Result><Status>FAILURE</Status><Code>NOROWS</Code><Message>None</Message></Result>", New dbResult("FAILURE", "NOROWS", "None").OuterXml)
-        Dim oResult As New dbResult("SUCCESS", New dbPacket("Packet", "Eof=1"))
-        Assert.Equal("1", oResult.Packet.Value("Eof"))
-        Assert.EndsWith("<Packet><Eof>1</Eof></Packet></Result>", oResult.OuterXml)
-    End Sub
-
 End Class

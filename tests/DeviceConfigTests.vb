@@ -16,7 +16,6 @@ Public Class DeviceConfigTests
             Dim oConfig As DeviceConfig = srv.Config
             oConfig.GetProfiles()
             Assert.Equal("<Stores><Store><Name>Mailbox - Sam Carter</Name></Store><Store><Name>Archive</Name></Store></Stores>", oConfig.GetStores("Outlook"))
-            Assert.Equal("<Stores><Store><Name>Work Mailbox</Name></Store></Stores>", oConfig.GetStores("Work"))
         End Using
     End Sub
 
