@@ -131,17 +131,18 @@ Public Class RDOItems : Inherits RDOCollection(Of RDOMailClass)
     ''' run of characters), ordered by "order by property asc|desc" when the filter has it.
     ''' </summary>
     Public Function Restrict(ByVal Filter As String) As RDOItems
-        Dim oConditions As MatchCollection = Regex.Matches(Filter, """([^""]+)""\s*(LIKE|=)\s*'((?:[^']|'')*)'", RegexOptions.IgnoreCase)
+        Dim oConditions As New List(Of KeyValuePair(Of String, Regex))
+        For Each oMatch As Match In Regex.Matches(Filter, """([^""]+)""\s*(LIKE|=)\s*'((?:[^']|'')*)'", RegexOptions.IgnoreCase)
+            Dim sText As String = Regex.Escape(Replace(oMatch.Groups(3).Value, "''", "'"))
+            If UCase(oMatch.Groups(2).Value) = "LIKE" Then sText = Replace(sText, "%", ".*")
+            oConditions.Add(New KeyValuePair(Of String, Regex)(oMatch.Groups(1).Value, New Regex("^" & sText & "$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)))
+        Next
         Dim oList As List(Of RDOMailClass) = List.FindAll(
-            Function(oItem)
-                For Each oMatch As Match In oConditions
-                    Dim sValue As String = ReadProperty(oItem, oMatch.Groups(1).Value)
-                    Dim sText As String = Replace(oMatch.Groups(3).Value, "''", "'")
-                    If UCase(oMatch.Groups(2).Value) = "LIKE" Then sText = "^" & Replace(Regex.Escape(sText), "%", ".*") & "$" Else sText = "^" & Regex.Escape(sText) & "$"
-                    If sValue IsNot Nothing AndAlso Regex.IsMatch(sValue, sText, RegexOptions.IgnoreCase Or RegexOptions.Singleline) Then Return True
-                Next
-                Return False
-            End Function)
+            Function(oItem) oConditions.Exists(
+                Function(oCondition)
+                    Dim sValue As String = ReadProperty(oItem, oCondition.Key)
+                    Return sValue IsNot Nothing AndAlso oCondition.Value.IsMatch(sValue)
+                End Function))
 
         Dim oOrder As Match = Regex.Match(Filter, "order\s+by\s+""?(\w+)""?\s*(asc|desc)?", RegexOptions.IgnoreCase)
         If oOrder.Success Then
