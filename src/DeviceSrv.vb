@@ -69,7 +69,7 @@ L0:
 L1:
         m_Log = New dbPacket("Log")
 
-        gCount += 1
+        Interlocked.Increment(gCount)
 
 
         Me.AppendLog(Process.GetCurrentProcess.ProcessName)
@@ -98,7 +98,7 @@ L1:
             ' When Equals reports a match, m_ConfigChanged is not set, so the next Load keeps the
             ' existing session.
             If m_Config.Equals(Config) Then
-
+                If Not oProfiles Is Nothing Then oProfiles.Close()
                 Return New dbResult("SUCCESS")
             End If
         End If
@@ -175,6 +175,7 @@ L1:
             End If
 
         Else
+            m_State = "MISSING"
             ThreadPool.QueueUserWorkItem(AddressOf Load_Async)
 
             Return New dbResult("PENDING", New dbPacket("Packet", "PendingId=LoadOutlook"))
@@ -292,7 +293,10 @@ Cleanup:
 
         ' Only the contacts folder is required to become ready. The other folders may stay
         ' Nothing, and the methods that use them test for that.
-        If oFoldContacts Is Nothing Then Return
+        If oFoldContacts Is Nothing Then
+            m_State = "ERROR"
+            Return
+        End If
         Me.AppendLog("Ready")
 
         ' m_Ready is set last, so TestSession and Load do not treat a half-loaded instance as
@@ -311,7 +315,7 @@ L0:
 L1:
         Me.UnloadObjects()
 
-        gCount -= 1
+        Interlocked.Decrement(gCount)
 
 
         Me.AppendLog("Count--: " & gCount)
@@ -532,9 +536,9 @@ L1:
             oTask = CType(oItems.Item(i), RDOTaskItem)
             On Error GoTo L0
 
-            ' A failed cast leaves oTask Nothing, since ReleaseObject cleared it, and that ends
-            ' the whole loop rather than skipping the item.
-            If oTask Is Nothing Then Exit For
+            ' A failed cast leaves oTask Nothing, since ReleaseObject cleared it, and that item is
+            ' skipped.
+            If oTask Is Nothing Then Continue For
 
             dDue = Nothing
             dDue = oTask.DueDate
@@ -754,7 +758,7 @@ L1:
 
                     rdMessage = UCDatabase.StringToPacket(GetMessage(oMessage))
                     rdList.Append(rdMessage)
-                ElseIf sType = "VOICE" Then
+                ElseIf UCase(sType) = "VOICE" Then
                     If InStr(sSubject, "] Message for ", CompareMethod.Text) Then
                         rdMessage = UCDatabase.StringToPacket(GetMessage(oMessage))
                         rdList.Append(rdMessage)
@@ -2183,8 +2187,8 @@ L1:
 
         If oMapiSess Is Nothing OrElse oMapiSess.LoggedOn = False Then
 
-            ' Unload also decrements gCount and calls OutlookSrv.Quit when the count reaches zero.
-            Unload()
+            ' UnloadObjects, not Unload, so the instance stays counted and the host does not quit.
+            UnloadObjects()
 
             Load_Async(Nothing)
         End If

@@ -45,9 +45,12 @@ Public Class RDOSession
         If m_Profile Is Nothing Then Throw New COMException("Profile """ & ProfileName & """ was not found")
     End Sub
 
+    ''' <summary>
+    ''' The session drops, as when its store goes away, once the mailbox file is removed.
+    ''' </summary>
     Public ReadOnly Property LoggedOn As Boolean
         Get
-            Return m_Profile IsNot Nothing
+            Return m_Profile IsNot Nothing AndAlso File.Exists(Mailbox.FilePath)
         End Get
     End Property
 
@@ -220,11 +223,14 @@ Friend Module Mailbox
         End Get
     End Property
 
+    Friend Function FilePath() As String
+        FilePath = Environment.GetEnvironmentVariable("OUTLOOKMODEL_MAILBOX")
+        If Len(FilePath) = 0 Then FilePath = Path.Combine(Path.GetDirectoryName(GetType(Mailbox).Assembly.Location), "mailbox.xml")
+    End Function
+
     Private Function Load() As List(Of MailProfile)
-        Dim sPath As String = Environment.GetEnvironmentVariable("OUTLOOKMODEL_MAILBOX")
-        If Len(sPath) = 0 Then sPath = Path.Combine(Path.GetDirectoryName(GetType(Mailbox).Assembly.Location), "mailbox.xml")
         Dim oDoc As New XmlDocument
-        oDoc.Load(sPath)
+        oDoc.Load(FilePath)
 
         Dim oProfiles As New List(Of MailProfile)
         For Each oProfileNode As XmlElement In oDoc.DocumentElement.SelectNodes("Profile")

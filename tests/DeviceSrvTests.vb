@@ -68,6 +68,9 @@ Public Class DeviceSrvTests
             Assert.Equal("PENDING", oResult.Status)
             Assert.Equal("LoadOutlook", oResult.Packet.Value("PendingId"))
             Assert.True(Eventually(Function() oDevice.GetProperty("STATE") = "LOADED"))
+            oDevice.Initialize(Cfg("Blocking=0", "ContactsFolder=Nowhere"))
+            oDevice.Load()
+            Assert.True(Eventually(Function() oDevice.GetProperty("STATE") = "ERROR"))
         End Using
     End Sub
 
@@ -202,14 +205,18 @@ Public Class DeviceSrvTests
 
     <Fact>
     Public Sub TestSessionTurnsTrueWithALoadAndIsReadyIsAlwaysTrue()
-        Using srv As New Server
+        Using srv As New Server("", Mailbox(Folder("Contacts", "IPM.Contact", "")))
             Dim oDevice As DeviceSrv = srv.Device
             Assert.True(oDevice.IsReady)
             Assert.False(oDevice.TestSession)
-            oDevice.Initialize(Cfg())
+            oDevice.Initialize(Cfg("Profile=Test"))
             oDevice.Load()
             Assert.True(oDevice.TestSession)
             Assert.True(srv.Config.IsReady)
+            ' The stand-in's session drops with its mailbox file; the device reloads and the server goes on.
+            IO.File.Delete(srv.Process.StartInfo.EnvironmentVariables("OUTLOOKMODEL_MAILBOX"))
+            Assert.True(oDevice.TestSession)
+            Assert.False(srv.Ended(1))
         End Using
     End Sub
 
