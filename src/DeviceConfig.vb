@@ -19,7 +19,7 @@ Public Class DeviceConfig : Inherits MarshalByRefObject
 
         On Error GoTo EH
 
-        gCount += 1
+        Threading.Interlocked.Increment(gCount)
 
         If Not (gfrmMain Is Nothing) Then
             gfrmMain.LogAdd("Config+: " & gCount)
@@ -48,8 +48,12 @@ EH:
             gfrmMain.LogAdd("GetProfiles")
         End If
 
-        ' Each call replaces m_Session with a new session that is not logged on yet. GetStores and
-        ' GetFolders work on m_Session.
+        ' Each call logs off and releases m_Session and replaces it with a new session that is not
+        ' logged on yet. GetStores and GetFolders work on m_Session.
+        If Not m_Session Is Nothing Then
+            If m_Session.LoggedOn Then m_Session.Logoff()
+            Marshal.ReleaseComObject(m_Session)
+        End If
         m_Session = CreateObject("OutlookModel.rdoSession")
         If Not (m_Session Is Nothing) Then
 
@@ -100,8 +104,8 @@ EH:
         ' on to sProfile.
         If m_Session.LoggedOn Then
             m_Session.Logoff()
-            Marshal.ReleaseComObject(m_Session)
         End If
+        Marshal.ReleaseComObject(m_Session)
 
         m_Session = CreateObject("OutlookModel.rdoSession")
         m_Session.Logon(sProfile, , False, True)
@@ -222,7 +226,12 @@ EH:
 
             If disposing Then
 
-                gCount -= 1
+                Threading.Interlocked.Decrement(gCount)
+
+                If Not m_Session Is Nothing Then
+                    If m_Session.LoggedOn Then m_Session.Logoff()
+                    Marshal.ReleaseComObject(m_Session)
+                End If
 
                 If Not (gfrmMain Is Nothing) Then
                     gfrmMain.LogAdd("Config-: " & gCount)
