@@ -59,14 +59,14 @@ Public Class DeviceSrv
     Private Shared gCount As Integer = 0
 
     Public Sub New()
-        ' Each method sends runtime errors to L0, which reports them and resumes at the statement
-        ' after the failing one. L1 marks the start of the normal body.
-        On Error GoTo L0
-        GoTo L1
-L0:
+        ' Each method sends runtime errors to EH, which reports them and resumes at the statement
+        ' after the failing one. The normal body begins at Start.
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.New")
         Resume Next
-L1:
+Start:
         m_Log = New dbPacket("Log")
 
         Interlocked.Increment(gCount)
@@ -84,12 +84,12 @@ L1:
     End Function
 
     Public Function Initialize(Config As String) As dbResult
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.Initialize")
         Resume Next
-L1:
+Start:
         Dim oProfiles As RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows NT\CurrentVersion\Windows Messaging Subsystem\Profiles", False)
 
 
@@ -147,12 +147,12 @@ L1:
 
     Public Function Load() As dbResult
 
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.Load")
         Resume Next
-L1:
+Start:
         If m_ConfigChanged = False And m_Ready = True Then
 
             Return New dbResult("SUCCESS")
@@ -185,16 +185,16 @@ L1:
 
 
     Public Sub Load_Async(ByVal state As Object)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         ' Errors are stored in m_Error instead of being passed to DealError, so the Len(m_Error)
         ' checks after logon and after the folder lookups can detect a failed CreateObject or
         ' Logon.
         m_Error = Err.Description
         Me.AppendLog("Error: " & m_Error)
         Resume Next
-L1:
+Start:
         m_Error = ""
 
         namContacts = UCase(m_Config.Value("ContactsFolder", ""))
@@ -307,12 +307,12 @@ Cleanup:
 
 
     Public Function Unload() As dbResult
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.Unload")
         Resume Next
-L1:
+Start:
         Me.UnloadObjects()
 
         Interlocked.Decrement(gCount)
@@ -330,12 +330,12 @@ L1:
     ''' after it.
     ''' </summary>
     Public Sub UnloadObjects()
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.UnloadObjects")
         Resume Next
-L1:
+Start:
         Me.ReleaseObject(objLastContact)
         Me.ReleaseObject(oFoldAppointments)
         Me.ReleaseObject(oFoldContacts)
@@ -355,12 +355,12 @@ L1:
     ''' </summary>
     Public Function GetProperty(sProperty As String) As Object
 
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.GetProperty: " & sProperty)
         Resume Next
-L1:
+Start:
         Select Case UCase(sProperty)
             Case "LOG"
                 Return m_Log.OuterXml
@@ -370,12 +370,12 @@ L1:
     End Function
     Public Function CacheStart(sType As String) As dbResult
 
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.CacheStart")
         Resume Next
-L1:
+Start:
         'Initialize cache index
         CacheState = "START"
         ' Without a session this loads instead and returns the Load result. CacheState stays
@@ -388,12 +388,12 @@ L1:
     End Function
 
     Public Function CacheStop() As dbResult
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.CacheStop")
         Resume Next
-L1:
+Start:
         Me.ReleaseObject(oCacheContacts)
         CacheState = "TERMINATE"
 
@@ -401,12 +401,12 @@ L1:
     End Function
 
     Public Function GetAppointments(dFrom As Date, dTo As Date, iMaxRows As Integer) As dbResult
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.GetAppointments")
         Resume Next
-L1:
+Start:
         Dim rdAppt As dbPacket = New dbPacket
         Dim rdList As dbPacket = rdAppt("Entities", True)
         Dim dStartTime As Date
@@ -443,7 +443,7 @@ L1:
             On Error Resume Next
             oItem = Nothing
             oItem = TryCast(oItems.Item(i), RDOAppointmentItem)
-            On Error GoTo L0
+            On Error GoTo EH
 
             If Not oItem Is Nothing Then
                 dStartTime = Nothing
@@ -507,12 +507,12 @@ L1:
     End Function
 
     Public Function GetTasks(dFrom As Date, dTo As Date, iMaxRows As Integer) As dbResult
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.GetPresetTasks")
         Resume Next
-L1:
+Start:
         Dim rdTask As dbPacket = New dbPacket
         Dim rdList As dbPacket = rdTask("Entities", True)
         Dim rd As dbPacket
@@ -534,7 +534,7 @@ L1:
         For i = 1 To oItems.Count
             On Error Resume Next
             oTask = CType(oItems.Item(i), RDOTaskItem)
-            On Error GoTo L0
+            On Error GoTo EH
 
             ' A failed cast leaves oTask Nothing, since ReleaseObject cleared it, and that item is
             ' skipped.
@@ -557,12 +557,12 @@ L1:
     End Function
 
     Public Function GetThreads(sFilter As String, iMaxRows As Integer, iPageNo As Integer) As dbResult
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.GetThreads")
         Resume Next
-L1:
+Start:
         Dim rdFolder As dbPacket
 
         Dim sType As String = "VOICE"
@@ -627,7 +627,7 @@ L1:
         For i = 1 To Math.Max(oItems.Count, 500)
             On Error Resume Next
             oItem = CType(oItems.Item(i), RDOMailClass)
-            On Error GoTo L0
+            On Error GoTo EH
 
             If oItem Is Nothing Then Exit For
             ' The whole scan has a 3-second budget measured from dStart, so a large folder can
@@ -663,12 +663,12 @@ L1:
     End Function
 
     Public Function GetMessages(sFilter As String, iMaxRows As Integer, iPageNo As Integer) As dbResult
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.GetMessages")
         Resume Next
-L1:
+Start:
         Dim rdFolder As dbPacket = UCDatabase.StringToPacket(sFilter)
         Dim rdThread As dbPacket
         Dim sType As String = "IM"
@@ -727,7 +727,7 @@ L1:
             On Error Resume Next
             oMessage = Nothing
             oMessage = oMapiSess.GetItemFromID(sThreadMessageId)
-            On Error GoTo L0
+            On Error GoTo EH
             rdMessage = UCDatabase.StringToPacket(GetMessage(oMessage))
 
             rdList.Append(rdMessage)
@@ -744,7 +744,7 @@ L1:
             For i = 1 To Math.Max(oItems.Count, 500)
                 On Error Resume Next
                 oMessage = CType(oItems.Item(i), RDOMailClass)
-                On Error GoTo L0
+                On Error GoTo EH
 
                 If oMessage Is Nothing Then Exit For
 
@@ -777,9 +777,9 @@ L1:
     End Function
 
     Public Function CheckRunning(Start As Boolean) As Boolean
-        On Error GoTo L0
+        On Error GoTo EH
         Return False
-L0:
+EH:
         DealError(Err.Description & " @ devOutlook.CheckRunning")
         Resume Next
         If Start Then
@@ -791,7 +791,7 @@ L0:
             If oOutlook Is Nothing Then
                 oOutlook = CreateObject("Outlook.application")
             End If
-            On Error GoTo L0
+            On Error GoTo EH
 
             If oMapiSess Is Nothing Then
                 oMapiSess = New RDOSession
@@ -801,12 +801,12 @@ L0:
     End Function
 
     Public Function GetContactData(sType As String, sContactId As String) As dbResult
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.GetContactData")
         Resume Next
-L1:
+Start:
         Dim oContact As Object = Nothing
         Dim rdContact As dbPacket
 
@@ -816,7 +816,7 @@ L1:
         If UCase(sType) = "CONTACT" Then
             On Error Resume Next
             oContact = oMapiSess.GetMessageFromID(sContactId)
-            On Error GoTo L0
+            On Error GoTo EH
 
             rdContact = GetContact(CType(oContact, RDOContactItem))
             ReleaseObject(oContact)
@@ -834,12 +834,12 @@ L1:
 
     Public Overloads Function DoAction(sAction As String, sContactId As String,
                         Values As String) As String
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.DoAction")
         Resume Next
-L1:
+Start:
         Dim rd As dbPacket = UCDatabase.StringToPacket(Values)
 
         Select Case UCase(sAction)
@@ -892,17 +892,17 @@ L1:
     Public Sub DisplayContact(state As Object)
         If OutlookSrv.bDebug Then Me.AppendLog("7:" & state)
 
-        On Error GoTo L0
-        GoTo L2
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         Dim s As String = Err.Description
         Me.AppendLog("E: " & s)
         DealError(s & " @ DisplayContact")
         Resume Next
-L1:
-        Dim b As Boolean = True
+DisplayFailed:
+        Dim bFailed As Boolean = True
         Resume Next
-L2:
+Start:
         Dim sId As String = state
         Dim oControl As Control
         Dim oContact As RDOContactItem
@@ -916,27 +916,27 @@ L2:
 
         If oContact Is Nothing Then Exit Sub
 
-        ' If the first Display raises an error, the L1 handler runs "b = True" and resumes, so
-        ' Display is called a second time. If the first call succeeds, b keeps its default of
-        ' False and the second call is skipped.
-        On Error GoTo L1
+        ' If the first Display raises an error, the DisplayFailed handler sets bFailed and resumes,
+        ' so Display is called a second time. If the first call succeeds, bFailed keeps its default
+        ' of False and the second call is skipped.
+        On Error GoTo DisplayFailed
         If OutlookSrv.bDebug Then Me.AppendLog("10")
         oContact.Display()
-        If OutlookSrv.bDebug Then Me.AppendLog("11: " & b)
-        If b Then oContact.Display()
+        If OutlookSrv.bDebug Then Me.AppendLog("11: " & bFailed)
+        If bFailed Then oContact.Display()
         If OutlookSrv.bDebug Then Me.AppendLog("12")
 
-        On Error GoTo L0
+        On Error GoTo EH
         Me.ReleaseObject(oContact)
     End Sub
 
     Public Sub CreateMail(sId As String)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ CreateMail")
         Resume Next
-L1:
+Start:
         Dim oMessage As RDOMailClass
         Dim oRDs As RDORecipients
 
@@ -954,12 +954,12 @@ L1:
     End Sub
 
     Public Sub CreateAppointment(sId As String)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ CreateAppointment")
         Resume Next
-L1:
+Start:
         Dim oAppt As RDOAppointmentItem
         Dim oRDs As RDORecipients
 
@@ -975,12 +975,12 @@ L1:
     End Sub
 
     Private Sub NewContact(ByVal rd As dbPacket)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ NewContact")
         Resume Next
-L1:
+Start:
 
         Dim oContact As RDOContactItem
         Dim oItems As RDOItems
@@ -1015,12 +1015,12 @@ L1:
     ''' its EntryID equals the requested id. An empty id or a missing item gives "".
     ''' </summary>
     Private Function GetName(id As String) As String
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ GetName")
         Resume Next
-L1:
+Start:
 
         If Len(id) = 0 Then Return ""
 
@@ -1055,13 +1055,13 @@ L1:
         Dim iNextCount As Integer
         Dim FlDef As RDOFolder
 
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         sListName = Err.Description
         DealError(sListName & " @ devOutlook.CacheRecordReal")
         Resume Next
-L1:
+Start:
         Dim rdOutput As dbPacket = Nothing
         If CacheState = "START" Then
             ReleaseObject(oCacheContacts)
@@ -1127,12 +1127,12 @@ L1:
     End Function
 
     Private Function GetContact(ByRef oContact As RDOContactItem, Optional Legacy As Boolean = False) As dbPacket
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.GetContact")
         Resume Next
-L1:
+Start:
 
         Dim rdContact As dbPacket = New dbPacket("Contact")
         Dim rdAddress As dbPacket
@@ -1274,12 +1274,12 @@ L1:
     End Function
 
     Private Function GetContact(ByRef oContact As RDOAddressEntry, Optional Legacy As Boolean = False) As dbPacket
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.GetContact2")
         Resume Next
-L1:
+Start:
 
         Dim rdContact As dbPacket = New dbPacket("Contact")
         Dim rdAddress As dbPacket
@@ -1338,12 +1338,12 @@ L1:
     ''' </summary>
     Private Sub SectionAdd(ByRef Flds As dbPacket, sSection As String,
                               sName As String, sValue As String)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.SectionAdd")
         Resume Next
-L1:
+Start:
         Dim fld As dbPacket
         Dim Send As dbPacket
 
@@ -1362,12 +1362,12 @@ L1:
 
     Private Function GetAppointment(ByRef oAppt As RDOAppointmentItem) As String
 
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.GetAppointment")
         Resume Next
-L1:
+Start:
         Dim rdAppt As dbPacket = New dbPacket("Appointment")
 
 
@@ -1438,12 +1438,12 @@ L1:
 
     Private Function GetTask(ByRef oTask As RDOTaskItem) As String
 
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.GetTask")
         Resume Next
-L1:
+Start:
 
         Dim rdTask As dbPacket = New dbPacket("Task")
 
@@ -1475,12 +1475,12 @@ L1:
     End Function
 
     Private Function GetMessage(ByRef oMsg As RDOMailClass) As String
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.GetMessage")
         Resume Next
-L1:
+Start:
         Dim rdMsg As dbPacket = New dbPacket("Message")
         Dim sMsg As String
 
@@ -1554,12 +1554,12 @@ L1:
         Dim iFoldCount As Long
         Dim i As Long
 
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.RecursiveFind")
         Resume Next
-L1:
+Start:
         Dim oResult As RDOFolder = Nothing
 
 
@@ -1599,7 +1599,7 @@ L1:
             On Error Resume Next
             sName = ""
             sName = oFolders(i).Name
-            On Error GoTo L0
+            On Error GoTo EH
 
             If Len(sName) = 0 Then Continue For
 
@@ -1661,24 +1661,24 @@ L1:
 
     Private Function FixNumber(tel As String) As String
 
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & " @ devOutlook.FixNumber")
         Resume Next
-L1:
+Start:
         tel = Trim(tel)
         FixNumber = tel
     End Function
 
     Private Function WordsMatch(Words As String, Txts As String) As Boolean
 
-        On Error GoTo L0
-        GoTo L2
-L0:
+        On Error GoTo EH
+        GoTo NextToken
+EH:
         DealError(Err.Description & "  @  devOutlook.WordsMatch")
         Resume Next
-L1:
+CheckToken:
         Dim sTxt As String
 
         ' Each comma-separated token of Txts must occur in Words right after a comma, and an empty
@@ -1690,8 +1690,8 @@ L1:
         If InStr(Words, "," & sTxt) = 0 Then Exit Function
 
         Txts = Mid(Txts, InStr(Txts & ",", ",") + 1)
-L2:
-        If Len(Txts) Then GoTo L1
+NextToken:
+        If Len(Txts) Then GoTo CheckToken
 
         Return True
     End Function
@@ -1708,12 +1708,12 @@ L2:
 
     Public Function GetPicture(sPicture As String, sState As String) As String
 
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & "  @  devOutlook.GetPicture")
         Resume Next
-L1:
+Start:
         Dim sId As String
         Dim sFile As String
         Dim oPicture As RDOContactItem
@@ -1773,12 +1773,12 @@ L1:
     Public Function Search(sType As String, _Filter As String) As String
 
 
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & "  @  devOutlook.Search")
         Resume Next
-L1:
+Start:
         Dim oCurItem As Object
         Dim oItems As RDOItems
         Dim rd As dbPacket = New dbPacket("Packet")
@@ -1897,7 +1897,7 @@ L1:
         While i <= oFilter.Count
             On Error Resume Next
             oCurItem = oFilter.Item(i)
-            On Error GoTo L0
+            On Error GoTo EH
             i += 1
 
             If oCurItem Is Nothing Then Continue While
@@ -1940,12 +1940,12 @@ L1:
 
     Public Function ValidateDestination(sDestination As String, bStyleOnly As Boolean) As Integer
 
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & "  @  devOutlook.ValidateDestination")
         Resume Next
-L1:
+Start:
         If IsFalse(m_Config.Value("SendEmail")) Then Return 0
         If InStr(Trim(sDestination), " ") > 0 Then Return 0
         ' Any address with "@" and no inner space gets 6. Everything else, and everything when
@@ -1956,15 +1956,15 @@ L1:
     End Function
 
     Public Function SendMessage(Destination As String, sPacket As String) As dbResult
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         ' Errors are stored in m_Error and execution resumes, so a failure in Add, Resolve or Send
         ' still runs the remaining steps and is then reported as UNDERLYING.
         m_Error = Err.Description
         Me.AppendLog("Error: " & m_Error)
         Resume Next
-L1:
+Start:
         Dim rd As dbPacket = UCDatabase.StringToPacket(sPacket)
         Dim oItems As RDOItems
         Dim oMsg As RDOMailClass
@@ -2011,12 +2011,12 @@ L1:
     End Function
 
     Private Function TestContact(oContact As RDOContactItem, xFilter As dbPacket) As Boolean
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & "  @  devOutlook.TestContact")
         Resume Next
-L1:
+Start:
         Dim sFound As StringBuilder
         Dim sText As String
         Dim NumberingPlan As Boolean = False
@@ -2093,12 +2093,12 @@ L1:
     End Function
 
     Private Function TestContact(oContact As RDOAddressEntry, xFilter As dbPacket) As Boolean
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & "  @  devOutlook.TestContact")
         Resume Next
-L1:
+Start:
         Dim sFound As StringBuilder
         Dim sText As String
         Dim NumberingPlan As Boolean = False
@@ -2160,12 +2160,12 @@ L1:
     ''' through any other reference.
     ''' </summary>
     Public Sub ReleaseObject(ByRef oObject As Object)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & "  @  devOutlook.ReleaseObject")
         Resume Next
-L1:
+Start:
         If oObject Is Nothing Then Return
 
         System.Runtime.InteropServices.Marshal.ReleaseComObject(oObject)
@@ -2177,12 +2177,12 @@ L1:
     ''' synchronously, and True is returned even if the reload failed.
     ''' </summary>
     Public Function TestSession() As Boolean
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         Dim i As Integer = Err.Number
         Resume Next
-L1:
+Start:
         If m_Ready = False Then Return False
 
         If oMapiSess Is Nothing OrElse oMapiSess.LoggedOn = False Then
@@ -2212,12 +2212,12 @@ L1:
     End Function
 
     Private Sub AppendLog(sText As String)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo EH
+        GoTo Start
+EH:
         DealError(Err.Description & "  @  Device.AppendLog")
         Resume Next
-L1:
+Start:
         Dim m_dbLogRow As dbPacket = New dbPacket("Row")
         m_dbLogRow.Value("Time") = Format(Now, "HH:mm:ss.f")
         m_dbLogRow.Value("Data") = sText
