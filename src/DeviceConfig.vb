@@ -163,7 +163,7 @@ EH:
         Dim folders As RDOFolders
         Dim h As Integer
         Dim sPath As String
-        Dim strTemp As String
+        Dim sClass As String
 
         folders = fld.Folders
         If folders Is Nothing Then Return
@@ -181,10 +181,10 @@ EH:
             ' is not reached.
             If Len(sPath) = 0 Then Continue For
 
-            strTemp = UCase(folders.Item(h).DefaultMessageClass)
+            sClass = UCase(folders.Item(h).DefaultMessageClass)
 
             ' The class is upper-cased, so this match ignores case.
-            If strTemp = "IPM.CONTACT" Or strTemp = "IPM.CONTACT.GALCONTACTS" Then
+            If sClass = "IPM.CONTACT" Or sClass = "IPM.CONTACT.GALCONTACTS" Then
 
                 item = New dbPacket("Folder")
                 item.Value("Name") = sPath

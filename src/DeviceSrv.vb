@@ -1049,7 +1049,7 @@ Start:
         Static Index As Long
         Dim FldEnum As IEnumerator
 
-        Dim sListName As String = ""
+        Dim sError As String = ""
         Dim oItem As Object = Nothing
         Dim FlEnum As IEnumerator
         Dim iNextCount As Integer
@@ -1058,8 +1058,8 @@ Start:
         On Error GoTo EH
         GoTo Start
 EH:
-        sListName = Err.Description
-        DealError(sListName & " @ devOutlook.CacheRecordReal")
+        sError = Err.Description
+        DealError(sError & " @ devOutlook.CacheRecordReal")
         Resume Next
 Start:
         Dim rdOutput As dbPacket = Nothing
@@ -1345,18 +1345,18 @@ EH:
         Resume Next
 Start:
         Dim fld As dbPacket
-        Dim Send As dbPacket
+        Dim rdValue As dbPacket
 
         If Len(sValue) = 0 Then Exit Sub
 
-        Send = New dbPacket(sName)
-        Send.InnerText = sValue
+        rdValue = New dbPacket(sName)
+        rdValue.InnerText = sValue
 
         If Len(sSection) > 0 Then
             fld = Flds.Item(sSection, True)
-            fld.Append(Send)
+            fld.Append(rdValue)
         Else
-            Flds.Append(Send)
+            Flds.Append(rdValue)
         End If
     End Sub
 
@@ -2218,9 +2218,9 @@ EH:
         DealError(Err.Description & "  @  Device.AppendLog")
         Resume Next
 Start:
-        Dim m_dbLogRow As dbPacket = New dbPacket("Row")
-        m_dbLogRow.Value("Time") = Format(Now, "HH:mm:ss.f")
-        m_dbLogRow.Value("Data") = sText
+        Dim rdLogRow As dbPacket = New dbPacket("Row")
+        rdLogRow.Value("Time") = Format(Now, "HH:mm:ss.f")
+        rdLogRow.Value("Data") = sText
 
 
         If Not OutlookSrv.gfrmMain Is Nothing Then
@@ -2232,7 +2232,7 @@ Start:
             DiagnosticsOutput(sText)
         End If
 
-        m_Log.Append(m_dbLogRow)
+        m_Log.Append(rdLogRow)
     End Sub
 
     ''' <summary>
