@@ -626,7 +626,7 @@ Start:
         ' ends the loop.
         For i = 1 To Math.Max(oItems.Count, 500)
             On Error Resume Next
-            oItem = CType(oItems.Item(i), RDOMailClass)
+            oItem = oItems.Item(i)
             On Error GoTo EH
 
             If oItem Is Nothing Then Exit For
@@ -743,7 +743,7 @@ Start:
 
             For i = 1 To Math.Max(oItems.Count, 500)
                 On Error Resume Next
-                oMessage = CType(oItems.Item(i), RDOMailClass)
+                oMessage = oItems.Item(i)
                 On Error GoTo EH
 
                 If oMessage Is Nothing Then Exit For
@@ -942,7 +942,7 @@ Start:
 
         ' The draft is created in the messages folder, addressed to the contact's Email1Address
         ' and only displayed, not sent.
-        oMessage = CType(Me.oFoldMessages.Items.Add(), RDOMailClass)
+        oMessage = Me.oFoldMessages.Items.Add()
         oRDs = oMessage.Recipients()
         oRDs.Add(GetName(sId))
 
@@ -1251,7 +1251,7 @@ Start:
         Else
 
             For i = 1 To oAttachments.Count
-                oAttach = CType(oAttachments.Item(i), RDOAttachment)
+                oAttach = oAttachments.Item(i)
 
                 ' The "xxx" padding makes Right always return four characters. Without it, a
                 ' one-letter name such as "g" would be found inside ".jpg" and count as a photo.
@@ -1746,7 +1746,7 @@ Start:
                     Return ""
                 Else
                     For i = 1 To oAttachments.Count
-                        oAttach = CType(oAttachments.Item(i), RDOAttachment)
+                        oAttach = oAttachments.Item(i)
 
                         If UCase(oAttach.DisplayName) = "CONTACTPHOTO" Or
                                 InStr(".jpg,.png,.bmp", Right("xxx" & oAttach.DisplayName, 4), CompareMethod.Text) Then
@@ -1982,7 +1982,7 @@ Start:
         ' The subject is kept to at most 80 characters: 77 plus "...".
         If Len(sSubject) > 80 Then sSubject = Left(sSubject, 77) & "..."
 
-        oMsg = CType(oItems.Add("IPM.IM"), RDOMailClass)
+        oMsg = oItems.Add("IPM.IM")
 
         oMsg.Subject = sSubject
         oMsg.Body = sText
