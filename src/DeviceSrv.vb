@@ -1946,13 +1946,13 @@ EH:
         DealError(Err.Description & "  @  devOutlook.ValidateDestination")
         Resume Next
 Start:
-        If IsFalse(m_Config.Value("SendEmail")) Then Return 0
-        If InStr(Trim(sDestination), " ") > 0 Then Return 0
-        ' Any address with "@" and no inner space gets 6. Everything else, and everything when
-        ' SendEmail is false, gets 0.
-        If InStr(Trim(sDestination), "@") > 0 Then Return 6
+        If IsFalse(m_Config.Value("SendEmail")) Then Return ValidationResult.Invalid
+        If InStr(Trim(sDestination), " ") > 0 Then Return ValidationResult.Invalid
+        ' Any address with "@" and no inner space is Likely (6). Everything else, and everything
+        ' when SendEmail is false, is Invalid (0).
+        If InStr(Trim(sDestination), "@") > 0 Then Return ValidationResult.Likely
 
-        Return 0
+        Return ValidationResult.Invalid
     End Function
 
     Public Function SendMessage(Destination As String, sPacket As String) As dbResult
