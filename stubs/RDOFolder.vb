@@ -147,8 +147,8 @@ Public Class RDOItems : Inherits RDOCollection(Of RDOMailClass)
         Dim oOrder As Match = Regex.Match(Filter, "order\s+by\s+""?(\w+)""?\s*(asc|desc)?", RegexOptions.IgnoreCase)
         If oOrder.Success Then
             Dim iSign As Integer = If(UCase(oOrder.Groups(2).Value) = "DESC", -1, 1)
-            Dim oProperty As String = oOrder.Groups(1).Value
-            oList.Sort(Function(a, b) iSign * Comparer.Default.Compare(ReadValue(a, oProperty), ReadValue(b, oProperty)))
+            Dim sProperty As String = oOrder.Groups(1).Value
+            oList.Sort(Function(a, b) iSign * Comparer.Default.Compare(ReadValue(a, sProperty), ReadValue(b, sProperty)))
         End If
         Return New RDOItems(m_Folder, oList)
     End Function
