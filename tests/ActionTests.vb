@@ -1,6 +1,6 @@
 ''' <summary>
-''' Jobs 18 to 20: actions, destinations and instant messages. The stand-in's Display and Send
-''' lines on the server's standard output show what Outlook would have shown or sent.
+''' Actions, destinations and instant messages. The stand-in's Display and Send lines on the
+''' server's standard output show what Outlook would have shown or sent.
 ''' </summary>
 Public Class ActionTests
 

@@ -1,6 +1,5 @@
 ''' <summary>
-''' Jobs 13 to 16: appointments, tasks, threads and messages, on mailboxes whose dates are set
-''' relative to now.
+''' Appointments, tasks, threads and messages, on mailboxes whose dates are set relative to now.
 ''' </summary>
 Public Class CalendarTests
 

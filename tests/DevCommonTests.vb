@@ -1,5 +1,5 @@
 ''' <summary>
-''' The rules of devCommon that the jobs rest on.
+''' The rules of devCommon that the server's calls rest on.
 ''' </summary>
 Public Class DevCommonTests
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 4 to 6: DeviceConfig over IPC.
+''' DeviceConfig over IPC.
 ''' </summary>
 Public Class DeviceConfigTests
 

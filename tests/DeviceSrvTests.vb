@@ -1,6 +1,6 @@
 ''' <summary>
-''' Jobs 7 to 12, 17 and 21 to 23: DeviceSrv's configuration, loading, contact cache, search,
-''' contact data and pictures, over IPC.
+''' DeviceSrv's configuration, loading, contact cache, search, contact data and pictures, over
+''' IPC.
 ''' </summary>
 Public Class DeviceSrvTests
 

@@ -1,6 +1,6 @@
 ''' <summary>
-''' Jobs 1 to 3: the program's start, its parent watch and its log window, seen on the X display
-''' that the tests run under.
+''' The program's start, its parent watch and its log window, seen on the X display that the
+''' tests run under.
 ''' </summary>
 Public Class ProgramTests
 
